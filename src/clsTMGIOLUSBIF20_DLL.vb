@@ -181,7 +181,7 @@ Public Version() As Char
     ''' Declare Ansi passes Device as an ANSI string. The returned Integer is the handle the other
     ''' calls take.
     ''' </summary>
-    Declare Ansi Function IOL_Create Lib "TMGIOLUSBIF20.DLL" (ByVal Device As String) As Integer
+    Declare Ansi Function IOL_Create Lib "TMGIOLUSBIF20.DLL" (<MarshalAs(UnmanagedType.LPStr)> ByVal Device As String) As Integer
     ''' <summary>
     ''' Takes the handle returned by IOL_Create. Calls with this handle after it returns use a
     ''' destroyed handle.
@@ -228,7 +228,7 @@ Public Version() As Char
     ''' <summary>
     ''' The file name is passed as an ANSI string. The sample time is passed by reference.
     ''' </summary>
-    Declare Ansi Function IOL_StartDataLogging Lib "TMGIOLUSBIF20.DLL" (ByVal Handle As Integer, ByVal Port As System.UInt32, ByVal pFileName As String, ByRef pSampleTimeMs As System.UInt32) As Integer
+    Declare Ansi Function IOL_StartDataLogging Lib "TMGIOLUSBIF20.DLL" (ByVal Handle As Integer, ByVal Port As System.UInt32, <MarshalAs(UnmanagedType.LPStr)> ByVal pFileName As String, ByRef pSampleTimeMs As System.UInt32) As Integer
     Declare Ansi Function IOL_StopDataLogging Lib "TMGIOLUSBIF20.DLL" (ByVal Handle As Integer) As Integer
 
     Declare Ansi Function IOL_ReadReq Lib "TMGIOLUSBIF20.DLL" (ByVal Handle As Integer, ByVal Port As System.UInt32, ByRef pParameter As TParameter) As Integer
