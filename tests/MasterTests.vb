@@ -1,10 +1,11 @@
 ' The stand-in's state is shared by all tests, so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-Public Class MasterTests
+Partial Public Class MasterTests
     Implements IDisposable
     ' The stand-in's return codes (stubs/TMGIOLUSBIF20.c).
-    Public Const ERR_HANDLE = 1, ERR_PORT = 2, ERR_ARG = 3, ERR_EMPTY = 4
+    Public Const ERR_HANDLE = 1, ERR_PORT = 2, ERR_ARG = 3, ERR_EMPTY = 4, ERR_FILE = 5
+    Public Const PREOPERATE As Byte = 1, OPERATE As Byte = 2, TRANSPARENT As Byte = 3
     Protected ReadOnly H As Integer = IOL_Create("A")
 
     Public Sub Dispose() Implements IDisposable.Dispose
