@@ -6,7 +6,7 @@ Friend Class clsTMGIOLUSBIF20_DLL
     ' *               TMGIOLUSBIF20.dll V1.00.01                      *
     ' *****************************************************************/
 
-#Region "Definition of tyeps and structs"
+#Region "Definition of types and structs"
 
     ' Description: Master Information
     <StructLayout(LayoutKind.Sequential)> _
